@@ -48,7 +48,8 @@ Public Class RegistryCleaner
         If btnDeleteRegKeys.Text = System_Ninja.API.translate_string("Delete Everything") Then
             delete_all = True
         End If
-        For Each RegIt As ListViewItem In lbRegistry.Items
+        ' A copy of the items, as removing a row from the list it runs over would skip the next one.
+        For Each RegIt As ListViewItem In lbRegistry.Items.Cast(Of ListViewItem)().ToArray()
             ' Column 1 holds the registry key that is passed to the API. Column 0 holds the
             ' program name.
             Dim itm_to_delete As String = RegIt.SubItems(1).Text
@@ -73,7 +74,7 @@ Public Class RegistryCleaner
             Dim count As Integer = 0
             For Each item In items
                 ' Excluded entries are left out of the list but still counted toward progress.
-                If System_Ninja.API.exclusion_exists(item.SubItems(0).ToString) = False Then
+                If System_Ninja.API.exclusion_exists(item.SubItems(1).Text) = False Then
                     lbRegistry.Items.Add(item)
                 End If
                 count += 1

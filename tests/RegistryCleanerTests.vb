@@ -143,4 +143,39 @@ Public Class RegistryCleanerTests
         Assert.True(window.Visible)
     End Sub
 
+    <Fact>
+    Public Sub Excluded_key_leaves_the_list_and_later_scans()
+        open_window()
+        scan()
+        select_rows(2)
+        cleaner.mnuExcludeItem.PerformClick()
+        Assert.Equal({A, B_name, D}, listed())
+        open_window()
+        Assert.Equal({A, B_name, D}, scan())
+        Assert.True(exists("C"))
+    End Sub
+
+    <Fact>
+    Public Sub Delete_item_deletes_the_selected_rows_next_to_each_other()
+        open_window()
+        scan()
+        select_rows(1, 2)
+        Assert.Equal("Delete Item", cleaner.btnDeleteRegKeys.Text)
+        cleaner.btnDeleteRegKeys.PerformClick()
+        Assert.Equal({A, D}, listed())
+        Assert.False(exists("B", "name") OrElse exists("C"))
+        Assert.True(exists("A") AndAlso exists("D"))
+    End Sub
+
+    <Fact>
+    Public Sub Menu_delete_item_deletes_the_one_selected_key()
+        open_window()
+        scan()
+        select_rows(3)
+        cleaner.mnuDeleteItem.PerformClick()
+        Assert.Equal({A, B_name, C}, listed())
+        Assert.False(exists("D"))
+        Assert.True(exists("A") AndAlso exists("B", "name") AndAlso exists("C"))
+    End Sub
+
 End Class
