@@ -27,7 +27,8 @@ Public Class RegistryCleaner
         If File.Exists(winapp_file) = True Then
             return_keys()
         Else
-            ToolTip1.Show(System_Ninja.API.translate_string("The registry cleaning definitions could not be found. Ensure that you have CleanSync enabled."), btnScanRegistry, 1000)
+            ' Below the button: under Mono a tip that opens under the pointer closes at once.
+            ToolTip1.Show(System_Ninja.API.translate_string("The registry cleaning definitions could not be found. Ensure that you have CleanSync enabled."), btnScanRegistry, 0, btnScanRegistry.Height, 1000)
         End If
         If lbRegistry.Items.Count > 0 Then
             btnDeleteRegKeys.Enabled = True
