@@ -115,9 +115,10 @@ Public Class RegistryCleaner
             mnuRegistry.Opacity = 100
         Else
             mnuRegistry.Enabled = False
-            ' The menu is hidden instead of cancelled, so it only shows when exactly one entry is
-            ' selected.
+            ' The menu is hidden, and cancelled as Mono draws it at any opacity, so it only shows
+            ' when exactly one entry is selected.
             mnuRegistry.Opacity = 0
+            e.Cancel = True
         End If
     End Sub
 

@@ -168,10 +168,15 @@ Public Class RegistryCleanerTests
     End Sub
 
     <Fact>
-    Public Sub Menu_delete_item_deletes_the_one_selected_key()
+    Public Sub Menu_shows_for_one_selected_row_and_its_delete_item_deletes_that_key()
         open_window()
         scan()
-        select_rows(3)
+        select_rows(2, 3)
+        cleaner.mnuRegistry.Show(cleaner.lbRegistry, Drawing.Point.Empty)
+        Assert.False(cleaner.mnuRegistry.Visible)
+        cleaner.lbRegistry.Items(2).Selected = False
+        cleaner.mnuRegistry.Show(cleaner.lbRegistry, Drawing.Point.Empty)
+        Assert.True(cleaner.mnuRegistry.Visible)
         cleaner.mnuDeleteItem.PerformClick()
         Assert.Equal({A, B_name, C}, listed())
         Assert.False(exists("D"))
