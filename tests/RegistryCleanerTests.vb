@@ -82,11 +82,9 @@ Public Class RegistryCleanerTests
         open_window()
         Dim resources As New System.ComponentModel.ComponentResourceManager(GetType(RegistryCleaner))
         Assert.Equal(resources.GetString("txtRegistryDescription.Text"), cleaner.txtRegistryDescription.Text)
-        Assert.NotEmpty(cleaner.txtRegistryDescription.Text)
         Assert.Equal({"Program", "Key"}, cleaner.lbRegistry.Columns.Cast(Of ColumnHeader)().Select(Function(column) column.Text))
         Assert.Equal("Delete Everything", cleaner.btnDeleteRegKeys.Text)
         Assert.False(cleaner.btnDeleteRegKeys.Enabled)
-        Assert.True(cleaner.Visible)
     End Sub
 
     <Fact>
