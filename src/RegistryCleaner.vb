@@ -11,15 +11,14 @@ Public Class RegistryCleaner
     Dim itm As ListViewItem
 
     ''' <summary>
-    ''' This handles MouseMove despite its name. It moves focus to the list so the read-only
-    ''' description keeps no selection.
+    ''' Moves focus to the list so the read-only description keeps no selection.
     ''' </summary>
-    Private Sub txtRegistryDescription_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtRegistryDescription.MouseMove
+    Private Sub txtRegistryDescription_MouseMove(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtRegistryDescription.MouseMove
         lbRegistry.Focus()
         txtRegistryDescription.DeselectAll()
     End Sub
 
-    Private Sub BbtnScanRegistry_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnScanRegistry.Click
+    Private Sub btnScanRegistry_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnScanRegistry.Click
         lbRegistry.Items.Clear()
         btnScanRegistry.Enabled = False
         btnDeleteRegKeys.Enabled = False
