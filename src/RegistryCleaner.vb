@@ -136,10 +136,10 @@ Public Class RegistryCleaner
 
     Private Sub mnuExcludeItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExcludeItem.Click
         For Each RegIt As ListViewItem In lbRegistry.Items
-            Dim itm_to_delete As String = RegIt.SubItems(1).Text
+            Dim itm_to_exclude As String = RegIt.SubItems(1).Text
             If RegIt.Selected = True Then
                 ' The exclusion is stored by key text, not program name.
-                System_Ninja.API.exclusion_set(itm_to_delete)
+                System_Ninja.API.exclusion_set(itm_to_exclude)
                 RegIt.Remove()
             End If
         Next
