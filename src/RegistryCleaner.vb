@@ -70,7 +70,7 @@ Public Class RegistryCleaner
     End Sub
     Sub return_keys()
         Try
-            Dim items = New List(Of ListViewItem)(System_Ninja.API.GetWinappRegistryValues())
+            Dim items = System_Ninja.API.GetWinappRegistryValues()
             Dim count As Integer = 0
             For Each item In items
                 ' Excluded entries are left out of the list but still counted toward progress.
